@@ -280,6 +280,7 @@ Partial Public Class Comunes
         CAPTURA_PP = 2
         CAPTURA_PO = 3
         CAPTURA_O = 4
+        COMPLETO_COMPLETAR = 5
     End Enum
 
     ''' <summary>

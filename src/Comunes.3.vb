@@ -210,7 +210,7 @@ Partial Public Class Comunes
                     If Not (Date.Compare(CDate(CDate(fecha_aplicacion_examen).ToShortDateString), CDate(CDate(DS.Tables(obj_tabla_fechas).Rows(0)("fecha_aplicacion_examen")).ToShortDateString)) > 0) Then
 
                     Else
-
+                        mensaje = "La fecha de aplicación no puede ser MAYOR que la del examen : " & Regresa_Cadena_Tabla_Fechas(obj_tabla_fechas, facultad) & " - " & CDate(DS.Tables(obj_tabla_fechas).Rows(0)("fecha_aplicacion_examen")).ToShortDateString
                     End If
 
                 Case TIPO_COMPARACION.MAYOR

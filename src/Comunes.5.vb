@@ -731,7 +731,7 @@ siguienteI:
                                                                ByVal clave_unica As String) As String
         Dim calificacion As String = "-1"
         'Buscar si hay Correcciones
-        If Not lista_correcciones Is Nothing AndAlso lista_correcciones.Count > 0 AndAlso Not CType(lista_correcciones.Item(1), ArrayList) Is Nothing AndAlso CType(lista_correcciones.Item(2), ArrayList).Count > 0 Then
+        If Not lista_correcciones Is Nothing AndAlso lista_correcciones.Count > 0 AndAlso Not CType(lista_correcciones.Item(1), ArrayList) Is Nothing AndAlso CType(lista_correcciones.Item(1), ArrayList).Count > 0 Then
 
             Dim dttb_arr As ArrayList = CType(lista_correcciones.Item(1), ArrayList)
             Dim obj As CORRECIONES
