@@ -18,7 +18,7 @@ Partial Public Class Comunes
                             AsignaCalificacion_Doble_DERECHO(renglon, esWeb, "", renglonRA, "", ordinario)
                         Else
                             ' Para lo s caso de Derecho, porque traen doble captura
-                            AsignaCalificacion_Doble_DERECHO(renglon, esWeb, rowKardex("calificacion"), renglonRA, Regresa_TipoSDxCalificacion(rowKardex("calificacion"), IIf(rowKardex("id_modalidad_sd") Is DBNull.Value, Nothing, Regresa_CadenaTipoSD(CType(rowKardex("id_modalidad_sd"), Int16)))), ordinario)
+                            AsignaCalificacion_Doble_DERECHO(renglon, esWeb, rowKardex("calificacion"), renglonRA, Regresa_TipoSDxCalificacion(rowKardex("calificacion"), If(rowKardex("id_modalidad_sd") Is DBNull.Value, Nothing, Regresa_CadenaTipoSD(CType(rowKardex("id_modalidad_sd"), Int16)))), ordinario)
                             renglon("reg_adm") = Regresa_CadenaTipoSD(CType(rowKardex("id_modalidad_sd"), Int16)) ' Trata de un caso de derecho, por eso se pone manualmente esta informacion
                         End If
                     End If
@@ -28,12 +28,12 @@ Partial Public Class Comunes
                     If Not esWeb Then
                         renglon("ordinario") = rowKardex("calificacion")
                         If (facultad = Comunes.DERECHO Or facultad = Comunes.MEDICINA) Then
-                            renglon("reg_adm") = Regresa_TipoSDxCalificacion(rowKardex("calificacion"), IIf(rowKardex("id_modalidad_sd") Is DBNull.Value, Nothing, Regresa_CadenaTipoSD(CType(rowKardex("id_modalidad_sd"), Int16))))
+                            renglon("reg_adm") = Regresa_TipoSDxCalificacion(rowKardex("calificacion"), If(rowKardex("id_modalidad_sd") Is DBNull.Value, Nothing, Regresa_CadenaTipoSD(CType(rowKardex("id_modalidad_sd"), Int16))))
                         End If
                     Else
                         renglon(0) = rowKardex("calificacion")
                         If (facultad = Comunes.DERECHO Or facultad = Comunes.MEDICINA) Then
-                            renglonRA(0) = Regresa_TipoSDxCalificacion(rowKardex("calificacion"), IIf(rowKardex("id_modalidad_sd") Is DBNull.Value, Nothing, Regresa_CadenaTipoSD(CType(rowKardex("id_modalidad_sd"), Int16))))
+                            renglonRA(0) = Regresa_TipoSDxCalificacion(rowKardex("calificacion"), If(rowKardex("id_modalidad_sd") Is DBNull.Value, Nothing, Regresa_CadenaTipoSD(CType(rowKardex("id_modalidad_sd"), Int16))))
                         End If
                     End If
                 End If

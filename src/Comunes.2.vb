@@ -24,7 +24,7 @@ Partial Public Class Comunes
                     End If
 
                     If EsValida_Formatear(calificacion.ToUpper.Trim) Then
-                        If calificacion.IndexOf(" ") <> 0 Then
+                        If calificacion.IndexOf(" ") <> -1 Then
                             calificacion = calificacion.Replace(" ", "")
                         End If
 

@@ -479,7 +479,7 @@ Partial Public Class Comunes
                 ' so es_valida keeps the caller's value.
                 If calif IsNot DBNull.Value AndAlso calif IsNot Nothing AndAlso calif <> "" Then
                     cal = Formatear_Calificacion_WEB(calif.ToString.Trim(), facultad, tipo_examen, ordinario, True)
-                    es_valida = EsValida_Final(cal, nivel_materia, nivel_servicio_social, area_materia, 5)
+                    es_valida = EsValida_Final(cal, area_materia, nivel_servicio_social, nivel_materia, 5)
                     If es_valida = True Then
                         insertar = True
                         Return cal
@@ -494,7 +494,7 @@ Partial Public Class Comunes
                 If calif IsNot DBNull.Value AndAlso calif IsNot Nothing Then
 
                     cal = Formatear_Calificacion_WEB(calif.Trim(), facultad, tipo_examen, False, True)
-                    es_valida = EsValida_Final(cal, nivel_materia, nivel_servicio_social, area_materia, 5)
+                    es_valida = EsValida_Final(cal, area_materia, nivel_servicio_social, nivel_materia, 5)
                     If es_valida = True Then
                         insertar = True
 
@@ -520,7 +520,7 @@ Partial Public Class Comunes
                     cal = Formatear_Calificacion_WEB(calif.Trim(), facultad, tipo_examen, False, True)
 
 
-                    es_valida = EsValida_Final(cal, nivel_materia, nivel_servicio_social, area_materia, 5)
+                    es_valida = EsValida_Final(cal, area_materia, nivel_servicio_social, nivel_materia, 5)
                     If es_valida = True Then
                         insertar = True
                         Return cal
@@ -538,7 +538,7 @@ Partial Public Class Comunes
                     cal = Formatear_Calificacion_WEB(calif.Trim(), facultad, tipo_examen, False, True)
 
 
-                    es_valida = EsValida_Final(cal, nivel_materia, nivel_servicio_social, area_materia, 5)
+                    es_valida = EsValida_Final(cal, area_materia, nivel_servicio_social, nivel_materia, 5)
                     If es_valida = True Then
                         insertar = True
                         Return cal
@@ -558,7 +558,7 @@ Partial Public Class Comunes
                             cal = Formatear_Calificacion_WEB(calif.Trim(), facultad, tipo_examen, False, True)
 
 
-                            es_valida = EsValida_Final(cal, nivel_materia, nivel_servicio_social, area_materia, 5)
+                            es_valida = EsValida_Final(cal, area_materia, nivel_servicio_social, nivel_materia, 5)
                             If es_valida = True Then
                                 insertar = True
                                 Return cal
