@@ -90,11 +90,11 @@ Partial Public Class Comunes
                             ElseIf con = 2 Then
                                 calificacion = calificacion
                             Else
-                                ' With the point at index 3, "010." becomes "010", then "00", then
-                                ' "00.0".
+                                ' With the point at index 3, "010." becomes "010", then "10", then
+                                ' "10.0".
                                 If con = 3 Then
                                     calificacion = calificacion.Remove(calificacion.Length - 1, 1)
-                                    calificacion = calificacion.Remove(1, 1)
+                                    calificacion = calificacion.Remove(0, 1)
                                     calificacion = calificacion & ".0"
                                 End If
 

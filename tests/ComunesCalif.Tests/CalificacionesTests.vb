@@ -20,6 +20,7 @@ Public Class CalificacionesTests
     <InlineData(".5", "00.5")>
     <InlineData("10", "10.0")>
     <InlineData("10.", "10.0")>
+    <InlineData("010.", "10.0")>
     <InlineData("7.5", "07.5")>
     <InlineData(".55", "00.5")>
     <InlineData("7.55", "07.5")>
