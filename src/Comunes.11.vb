@@ -186,6 +186,7 @@ Partial Public Class Comunes
         If error_al_crear_lponderado = "" Then
             Return lpon
         Else
+            errores = error_al_crear_lponderado
             Return Nothing
         End If
 

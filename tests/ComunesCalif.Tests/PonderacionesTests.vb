@@ -145,6 +145,16 @@ Public Class PonderacionesTests
         Assert.Equal("8.5", comunes.Regresa_CalificacionMayor_DeDos("8.5", "7"))
     End Sub
 
+    ' A weighted grade that fails to round gives no list and hands its message on.
+    <Fact>
+    Public Sub Crea_lPonderaciones_ErrorAlRedondear()
+        comunes.setCiclo("20-21")
+        Dim errores = ""
+        Dim ds = Conjunto(Tabla("calificacion"), Tabla("clave_unica,calificacion", {"1", "8"}))
+        Assert.Null(comunes.Crea_lPonderaciones_Grupos_Periodo_Anterior(ds, "10", ECO, 1, False, "10", "prof", "L", errores))
+        Assert.Equal("Ocurrió un error al redondear la calificación", errores)
+    End Sub
+
     <Theory>
     <InlineData("6", "18.00")>
     <InlineData("5.9", "5.9")>
