@@ -77,7 +77,8 @@ CREATE TABLE AlumnosParciales (
     fecha_entrega_calificaciones DATETIME,
     modifico                     VARCHAR(50),
     fecha_modificacion           DATETIME,
-    bloqueada                    INTEGER NOT NULL DEFAULT 0
+    bloqueada                    INTEGER NOT NULL DEFAULT 0,
+    UNIQUE (clave_unica, clave_materia, clave_grupo, clave_ciclo_escolar, periodo, numero_parcial, clave_tipo_examen)
 );
 
 -- The kardex: a student's recorded grade per subject, cycle, period and exam type, with the act
@@ -103,7 +104,8 @@ CREATE TABLE Kardex (
     fecha_entrega_calificaciones DATETIME,
     modifico                     VARCHAR(50),
     fecha_modificacion           DATETIME,
-    bloqueada                    INTEGER NOT NULL DEFAULT 0
+    bloqueada                    INTEGER NOT NULL DEFAULT 0,
+    UNIQUE (clave_unica, clave_materia, cve_carrera, cve_plan_estudios, generacion, clave_ciclo_escolar, periodo, clave_tipo_examen)
 );
 
 -- Students registered for an exam that needs registration (extraordinary 2, title 3,

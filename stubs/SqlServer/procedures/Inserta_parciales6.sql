@@ -4,21 +4,6 @@
 -- same student, group, cycle, period, partial and type). Refused when the student is not
 -- enrolled in the group's subject or the grade was locked (ActualizaCalificacionesBloqueadas).
 -- First cell: 1 written, -1 refused.
-UPDATE AlumnosParciales
-SET calificacion = @calif, numero_faltas = @faltas, no_clases = @no_clases,
-    id_modalidad_sd = @id_modalidad_sd, cve_carrera = @carrera, cve_plan_estudios = @plan,
-    generacion = @generacion, fecha_aplicacion_examen = @fecha_aplicacion_examen,
-    fecha_entrega_calificaciones = @fecha_entrega_calificaciones,
-    modifico = @modifico, fecha_modificacion = @fecha_modificacion
-WHERE clave_unica = @clave_unica AND clave_materia = @clave_materia AND clave_grupo = @clave_grupo
-  AND clave_ciclo_escolar = @ciclo AND periodo = @periodo
-  AND numero_parcial = @no_parcial AND clave_tipo_examen = @clave_tipo_examen
-  AND bloqueada = 0
-  AND EXISTS (SELECT 1 FROM Inscripciones i
-              WHERE i.clave_unica = @clave_unica AND i.clave_materia = @clave_materia
-                AND i.clave_grupo = @clave_grupo
-                AND i.clave_ciclo_escolar = @ciclo AND i.periodo = @periodo);
-
 INSERT INTO AlumnosParciales (clave_unica, clave_materia, clave_grupo, clave_ciclo_escolar, periodo,
                               numero_parcial, clave_tipo_examen, calificacion, numero_faltas, no_clases,
                               id_modalidad_sd, cve_carrera, cve_plan_estudios, generacion,
@@ -33,20 +18,13 @@ WHERE EXISTS (SELECT 1 FROM Inscripciones i
               WHERE i.clave_unica = @clave_unica AND i.clave_materia = @clave_materia
                 AND i.clave_grupo = @clave_grupo
                 AND i.clave_ciclo_escolar = @ciclo AND i.periodo = @periodo)
-  AND NOT EXISTS (SELECT 1 FROM AlumnosParciales p
-                  WHERE p.clave_unica = @clave_unica AND p.clave_materia = @clave_materia
-                    AND p.clave_grupo = @clave_grupo
-                    AND p.clave_ciclo_escolar = @ciclo AND p.periodo = @periodo
-                    AND p.numero_parcial = @no_parcial AND p.clave_tipo_examen = @clave_tipo_examen);
+ON CONFLICT (clave_unica, clave_materia, clave_grupo, clave_ciclo_escolar, periodo, numero_parcial, clave_tipo_examen)
+DO UPDATE SET calificacion = excluded.calificacion, numero_faltas = excluded.numero_faltas,
+              no_clases = excluded.no_clases, id_modalidad_sd = excluded.id_modalidad_sd,
+              cve_carrera = excluded.cve_carrera, cve_plan_estudios = excluded.cve_plan_estudios,
+              generacion = excluded.generacion, fecha_aplicacion_examen = excluded.fecha_aplicacion_examen,
+              fecha_entrega_calificaciones = excluded.fecha_entrega_calificaciones,
+              modifico = excluded.modifico, fecha_modificacion = excluded.fecha_modificacion
+WHERE bloqueada = 0;
 
-SELECT CASE WHEN EXISTS (SELECT 1 FROM Inscripciones i
-                         WHERE i.clave_unica = @clave_unica AND i.clave_materia = @clave_materia
-                           AND i.clave_grupo = @clave_grupo
-                           AND i.clave_ciclo_escolar = @ciclo AND i.periodo = @periodo)
-             AND NOT EXISTS (SELECT 1 FROM AlumnosParciales p
-                             WHERE p.clave_unica = @clave_unica AND p.clave_materia = @clave_materia
-                               AND p.clave_grupo = @clave_grupo
-                               AND p.clave_ciclo_escolar = @ciclo AND p.periodo = @periodo
-                               AND p.numero_parcial = @no_parcial AND p.clave_tipo_examen = @clave_tipo_examen
-                               AND p.bloqueada <> 0)
-            THEN 1 ELSE -1 END AS resultado;
+SELECT CASE WHEN changes() > 0 THEN 1 ELSE -1 END AS resultado;
