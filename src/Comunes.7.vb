@@ -26,7 +26,7 @@ Partial Public Class Comunes
             End If
 
         Catch ex As Exception
-
+            aprobo = False
         End Try
 
         Return aprobo

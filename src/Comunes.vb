@@ -486,9 +486,8 @@ Partial Public Class Comunes
                     If calificacion.Trim = "" Then
                         Return True
                     End If
-
-                    cal = CDbl(calificacion)
                 End If
+                cal = CDbl(calificacion)
 
             Catch ex As Exception
                 Return False
@@ -722,9 +721,8 @@ Partial Public Class Comunes
 
             If resturnoCalifi.IndexOf("."c) <> -1 Then
                 entero = resturnoCalifi.Substring(0, resturnoCalifi.IndexOf("."))
-                ' Needs at least two digits after the point once trailing zeros are dropped. "7.5"
-                ' makes Substring throw.
-                decimales = resturnoCalifi.Substring(resturnoCalifi.IndexOf(".") + 1, 2)
+                ' Double drops trailing zeros, so "7.5" reads as "7.50".
+                decimales = (resturnoCalifi & "0").Substring(resturnoCalifi.IndexOf(".") + 1, 2)
                 Dim decimales_real As Short = CShort(decimales.Substring(0, 1))
                 Dim decimales_siguiente As Short = CShort(decimales.Substring(1, 1))
                 If decimales_siguiente > 5 Then

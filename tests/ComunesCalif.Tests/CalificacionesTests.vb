@@ -27,6 +27,8 @@ Public Class CalificacionesTests
     <InlineData("07.5", "07.5")>
     <InlineData("0000", "00.0")>
     <InlineData("7.466", "07.5")>
+    <InlineData("7.500", "07.5")>
+    <InlineData("6.105", "06.1")>
     <InlineData("10.00", "10.00")>
     <InlineData("00.00", "00.0")>
     <InlineData("7 ", "07.0")>
@@ -146,6 +148,9 @@ Public Class CalificacionesTests
     <InlineData("AC", 5, True)>
     <InlineData("8", 5, True)>
     <InlineData("11", 5, False)>
+    <InlineData("NP", 5, False)>
+    <InlineData("", 5, False)>
+    <InlineData("abc", 5, False)>
     Public Sub EsValida_Final_PorArea(calificacion As String, area As Short, esperado As Boolean)
         Assert.Equal(esperado, comunes.EsValida_Final(calificacion, area, 3, 3, 5))
     End Sub
@@ -238,6 +243,14 @@ Public Class CalificacionesTests
         Dim es_valida, insertar As Boolean
         Assert.Equal(esperada, comunes.Regresa_CalificacionxParcial_Final2(tipo, calificacion, es_valida, insertar, 0, 20, 10, tipo, ordinario, facultad, web, columna, 2019, "001"))
         Assert.Equal(insertarEsp, insertar)
+    End Sub
+
+    ' Social service (area 5, level equal to the service level) takes no NP.
+    <Fact>
+    Public Sub Regresa_CalificacionxParcial_Final2_ServicioSocialNP()
+        Dim es_valida = True, insertar As Boolean
+        Assert.Equal("", comunes.Regresa_CalificacionxParcial_Final2(TE.PARCIAL2, "NP", es_valida, insertar, 3, 3, 5, TE.PARCIAL2, False, ECO, True, 0, 2019, "001"))
+        Assert.False(es_valida)
     End Sub
 
     ' A social-service subject (area 5, its level that of social service) takes AC.

@@ -160,6 +160,7 @@ Public Class PonderacionesTests
     <InlineData("5.9", "5.9")>
     <InlineData("NP", "NP")>
     <InlineData("", "")>
+    <InlineData("abc", "abc")>
     Public Sub Aplicar_Ponderacion_SoloAprobatorias(calificacion As String, esperada As String)
         Assert.Equal(esperada, comunes.Aplicar_Ponderacion("10", calificacion, "30"))
     End Sub
