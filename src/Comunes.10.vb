@@ -19,7 +19,7 @@ Partial Public Class Comunes
                         Else
                             ' Para lo s caso de Derecho, porque traen doble captura
                             AsignaCalificacion_Doble_DERECHO(renglon, esWeb, rowKardex("calificacion"), renglonRA, Regresa_TipoSDxCalificacion(rowKardex("calificacion"), If(rowKardex("id_modalidad_sd") Is DBNull.Value, Nothing, Regresa_CadenaTipoSD(CType(rowKardex("id_modalidad_sd"), Int16)))), ordinario)
-                            renglon("reg_adm") = Regresa_CadenaTipoSD(CType(rowKardex("id_modalidad_sd"), Int16)) ' Trata de un caso de derecho, por eso se pone manualmente esta informacion
+                            AsignaRA_Solo_DERECHO(renglon, esWeb, Regresa_TipoSDxCalificacion(rowKardex("calificacion"), If(rowKardex("id_modalidad_sd") Is DBNull.Value, Nothing, Regresa_CadenaTipoSD(CType(rowKardex("id_modalidad_sd"), Int16)))), renglonRA) ' Trata de un caso de derecho, por eso se pone manualmente esta informacion
                         End If
                     End If
                 Else

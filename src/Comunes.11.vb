@@ -332,6 +332,7 @@ Partial Public Class Comunes
                     End If
 
                 End If
+                errorr = "NO se pudo conectar al SERVIDOR"
 
             Catch ex As Exception
                 errorr = ex.ToString
@@ -345,9 +346,7 @@ Partial Public Class Comunes
         End If
 
         ' This is reached after an exception, an empty result, or a first cell other than 1 or -1.
-        ' errorr is overwritten here, so the caller always gets this message and never the
-        ' exception text from the Catch.
-        errorr = "NO se pudo conectar al SERVIDOR"
+        ' errorr holds the exception text from the Catch, or else the fixed message.
         Return Regresa_Tipo_Insercion(INSERCION.EXTRAMAL, calificacion_tmp)
     End Function
 #End Region

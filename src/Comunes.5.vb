@@ -28,7 +28,7 @@ Partial Public Class Comunes
                 Else
                     Dim encontrada As Boolean = False
                     For j As Int16 = 0 To lista.Count - 1
-                        If CStr(lista(j)) = clave_materia Then
+                        If CStr(lista(j)) = CStr(DS.Tables(0).Rows(i).Item(campoT1)) Then
                             encontrada = True
                             Exit For
                         End If

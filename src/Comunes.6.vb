@@ -236,7 +236,7 @@ Partial Public Class Comunes
             For i As Short = 0 To arreglo_contadores.Count - 1
                 obj_point = arreglo_contadores(i)
                 If obj_point.X = contador Then
-                    arreglo_contadores.Insert(i, New Point(obj_point.X, (obj_point.Y + 1)))
+                    arreglo_contadores(i) = New Point(obj_point.X, (obj_point.Y + 1))
                     Exit For
                 ElseIf CType(arreglo_contadores(i), Point).X < contador Then
                     Buscar_Dato_Arreglo(arreglo_contadores_menos, contador)
@@ -261,7 +261,7 @@ Partial Public Class Comunes
             For i As Short = 0 To arreglo_contadores_menos.Count - 1
                 obj_point = arreglo_contadores_menos(i)
                 If obj_point.X = contador Then
-                    arreglo_contadores_menos.Insert(i, New Point(arreglo_contadores_menos(i).x, arreglo_contadores_menos(i).Y + 1))
+                    arreglo_contadores_menos(i) = New Point(arreglo_contadores_menos(i).x, arreglo_contadores_menos(i).Y + 1)
                     Exit For
                 ElseIf CType(arreglo_contadores_menos(i), Point).X < contador Then
                     arreglo_contadores_menos.Add(New Point(contador, 1))
@@ -377,9 +377,9 @@ Partial Public Class Comunes
             Try
                 ' A non-numeric grade throws on conversion and is returned as RM.
                 mayor = calificacion
-                ' Bands: 6 and up EO, 5 to below 6 EE, 0 to below 5 ET; a negative value falls
-                ' through to RM.
-                If mayor >= 6 Then
+                ' Bands: 6 to 10 EO, 5 to below 6 EE, 0 to below 5 ET; a negative value or one
+                ' above 10 falls through to RM.
+                If mayor >= 6 AndAlso mayor <= 10 Then
                     Return "EO"
                 ElseIf mayor >= 5 AndAlso mayor < 6 Then
                     Return "EE"

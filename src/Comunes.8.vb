@@ -140,7 +140,7 @@ Partial Public Class Comunes
                                     ' NP/SD tally, while the numeric and error tallies go into the
                                     ' two locals and are not returned. contador_calif counts every
                                     ' matching row, whatever its kind.
-                                    calificaciones = calificaciones + Acumula_Tipo_Calificacion(DT_Parciales.Rows(i).Item("calificacion"), contador_lit, cont_literal, cont_num)
+                                    calificaciones = calificaciones + Acumula_Tipo_Calificacion(DT_Parciales.Rows(i).Item("calificacion").ToString(), contador_lit, cont_literal, cont_num)
                                     contador_calif = contador_calif + 1
                                 End If
                             End If
@@ -169,7 +169,7 @@ Partial Public Class Comunes
 
                             If DT_Parciales.Rows(i).Item("clave_tipo_examen") = 8 Then
 
-                                calificaciones = calificaciones + Acumula_Tipo_Calificacion(DT_Parciales.Rows(i).Item("calificacion"), contador_lit, cont_literal, cont_num)
+                                calificaciones = calificaciones + Acumula_Tipo_Calificacion(DT_Parciales.Rows(i).Item("calificacion").ToString(), contador_lit, cont_literal, cont_num)
                                 contador_calif = contador_calif + 1
 
 

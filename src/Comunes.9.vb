@@ -152,6 +152,7 @@ Partial Public Class Comunes
                         End If
                     End If
                 End If
+                errorr = "NO se pudo conectar al SERVIDOR"
 
             Catch ex As Exception
                 errorr = ex.ToString
@@ -169,10 +170,9 @@ Partial Public Class Comunes
             Return Comunes.INSERCION.MAL
         End If
 
-        ' Reached whenever the insert did not return early: an exception was caught, the procedure
-        ' returned no rows, or its first cell was neither 1 nor -1. Callers get EXTRAMAL in all of
-        ' these cases, not only on connection failures.
-        errorr = "NO se pudo conectar al SERVIDOR"
+        ' Reached whenever the insert did not return early: an exception was caught (errorr holds
+        ' its text), the procedure returned no rows, or its first cell was neither 1 nor -1.
+        ' Callers get EXTRAMAL in all of these cases, not only on connection failures.
         Return Comunes.INSERCION.EXTRAMAL
 
     End Function
@@ -313,6 +313,7 @@ Partial Public Class Comunes
                         End If
                     End If
                 End If
+                errorr = "NO se pudo conectar al SERVIDOR"
 
             Catch ex As Exception
                 errorr = ex.ToString
@@ -328,7 +329,6 @@ Partial Public Class Comunes
             Return Comunes.INSERCION.MAL
         End If
 
-        errorr = "NO se pudo conectar al SERVIDOR"
         Return Comunes.INSERCION.EXTRAMAL
 
     End Function
@@ -513,8 +513,7 @@ Partial Public Class Comunes
 
         Dim c As Double = 0
 
-        ' An unparsable or negative value leaves the function without a Return, so the caller
-        ' receives Nothing.
+        ' An unparsable or negative value ends as RM.
         Try
             c = CType(calificacionValidadaSinPonderacion, Double)
 
@@ -538,7 +537,7 @@ Partial Public Class Comunes
 
         Catch ex As Exception
         End Try
-
+        Return "RM"
     End Function
 
 #End Region

@@ -727,13 +727,14 @@ Partial Public Class Comunes
                 Dim decimales_siguiente As Short = CShort(decimales.Substring(1, 1))
                 If decimales_siguiente > 5 Then
                     'Incrementa
-                    If decimales_real < 9 Then
+                    If decimales_real < 9 OrElse CDbl(entero) > 5 Then
                         decimales_real = decimales_real + 1
                     End If
 
                     If decimales_real > 9 Then
                         If CDbl(entero) > 5 Then
                             entero = CInt(entero) + 1
+                            decimales_real = 0
                         End If
 
                     End If

@@ -100,7 +100,9 @@ Public Class BDCapturaTests
         Assert.Equal(Comunes.INSERCION.MAL, Parcial("1", 1, "15", e, n))
         Assert.Equal(2S, n)
         Assert.Equal(Comunes.INSERCION.EXTRAMAL, Parcial("1", 1, "8", e, n, fecha:="31/02/2024"))
-        Assert.Equal("NO se pudo conectar al SERVIDOR", e)
+        Assert.StartsWith("System.InvalidCastException", e)
+        Assert.Equal(Comunes.INSERCION.EXTRAMAL, Parcial("x", 1, "8", e, n, True))
+        Assert.StartsWith("System.InvalidCastException", e)
         Assert.Equal(0, Capturadas().Rows.Count)
     End Sub
 

@@ -162,7 +162,7 @@ Public Class BDPonderacionesTests
         Assert.Equal(Comunes.TIPOS_INSERCION_CAL.NO_INSERTO, Escribe("1", "15", e))
         Assert.Null(KardexDe("1"))
         Assert.Equal(Comunes.TIPOS_INSERCION_CAL.ERROR, Escribe("x", "8", e))
-        Assert.Equal("NO se pudo conectar al SERVIDOR", e)
+        Assert.StartsWith("System.FormatException", e)
     End Sub
 
     ' J31: captured grades of the listed subject keys only.

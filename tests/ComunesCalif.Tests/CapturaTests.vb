@@ -90,17 +90,20 @@ Public Class CapturaTests
         comunes.Busca_DatosParciales_DERECHOxClaveUnica(P({"1", 8, 1, "8"}, {"1", 8, 2, "NP"}, {"1", 8, 3, "7"}, {"2", 8, 1, "9"}, {"1", 1, 1, "6"}), "1", suma, leidas, literales)
         Assert.Equal(15.0, suma)
         Assert.Equal({3S, 1S}, {leidas, literales})
+        comunes.Busca_DatosParciales_DERECHOxClaveUnica(P({"1", 8, 4, DBNull.Value}, {"1", 8, 5, "9"}), "1", suma, leidas, literales)
+        Assert.Equal(24.0, suma)
+        Assert.Equal({5S, 1S}, {leidas, literales})
     End Sub
 
     <Fact>
     Public Sub Busca_DatosParciales_para_Titulo_MEDICINA()
-        Dim parciales = P({"1", 8, 1, "8"}, {"1", 8, 2, "SD"}, {"2", 8, 1, "9"})
+        Dim parciales = P({"1", 8, 3, DBNull.Value}, {"1", 8, 1, "8"}, {"1", 8, 2, "SD"}, {"2", 8, 1, "9"})
         Dim suma As Double = 1, leidas, literales As Short
         comunes.Busca_DatosParciales_para_Titulo_MEDICINAxClaveUnica(parciales, "1", TE.PARCIAL2, suma, leidas, literales)
         Assert.Equal(1.0, suma)
         comunes.Busca_DatosParciales_para_Titulo_MEDICINAxClaveUnica(parciales, "1", TE.PARCIAL3, suma, leidas, literales)
         Assert.Equal(9.0, suma)
-        Assert.Equal({2S, 1S}, {leidas, literales})
+        Assert.Equal({3S, 1S}, {leidas, literales})
     End Sub
 
     <Fact>
@@ -152,7 +155,7 @@ Public Class CapturaTests
         Assert.Equal("8", corto(0))
     End Sub
 
-    Private Function Ordinario(leidas As Short, ordinario_ As Boolean, lit As Short, suma As Double, cal As String, modalidad As Integer, facultad As String, grado As Char, web As Boolean) As DataRow()
+    Private Function Ordinario(leidas As Short, ordinario_ As Boolean, lit As Short, suma As Double, cal As String, modalidad As Object, facultad As String, grado As Char, web As Boolean) As DataRow()
         Dim t = Tabla("ordinario,reg_adm")
         Dim filas = {t.NewRow, t.NewRow}
         comunes.ValidaCasosOrdinario_DERECHO2(leidas, 3, ordinario_, lit, suma, Tabla("calificacion,id_modalidad_sd", {cal, modalidad}).Rows(0), facultad, grado, web, filas(0), filas(1), 2019, "001")
@@ -179,6 +182,9 @@ Public Class CapturaTests
         Assert.Equal({"", DBNull.Value, ""}, {r(0)(0), r(0)(1), r(1)(1)})
         r = Ordinario(2, False, 0, 16, "SD", 2, DER, "L"c, False)
         Assert.Equal({"SD", "EE", DBNull.Value}, {r(0)(0), r(0)(1), r(1)(1)})
+        ' Web: the RA goes to the RA row; with no modality it is the grade's own.
+        r = Ordinario(2, False, 0, 16, "SD", DBNull.Value, DER, "L"c, True)
+        Assert.Equal({"SD", DBNull.Value, "RM"}, {r(0)(0), r(0)(1), r(1)(0)})
     End Sub
 
     ' A kardex row with no SD modality gives the RA of the grade alone.

@@ -181,7 +181,7 @@ Public Class ExamenesTests
     <InlineData("8", False, 2019, 2, "7", "RM")>
     <InlineData("8", False, 2019, 0, "5.5", "EE")>
     <InlineData("8", False, 2019, 0, "3", "ET")>
-    <InlineData("8", False, 2019, 0, "x", Nothing)>
+    <InlineData("8", False, 2019, 0, "x", "RM")>
     Public Sub Regresa_Modalidad_SD_DERECHO(calificacion As String, excepcion As Boolean, plan As Short, literales As Short, sinPonderar As String, esperado As String)
         Assert.Equal(esperado, comunes.Regresa_Modalidad_SD_DERECHO(calificacion, excepcion, plan, literales, sinPonderar))
     End Sub

@@ -129,9 +129,11 @@ Public Class PonderacionesTests
         comunes.Buscar_Dato_Arreglo(arreglo, 3, menos)
         Assert.Equal(New Point(3, 1), arreglo(0))
         comunes.Buscar_Dato_Arreglo(arreglo, 3, menos)
-        Assert.Equal(New Point(3, 2), arreglo(0))
+        Assert.Equal({New Point(3, 2)}, arreglo.ToArray)
         comunes.Buscar_Dato_Arreglo(arreglo, 4, menos)
         Assert.Equal(New Point(4, 1), menos(0))
+        comunes.Buscar_Dato_Arreglo(arreglo, 4, menos)
+        Assert.Equal({New Point(4, 2)}, menos.ToArray)
         Dim mayores As New ArrayList From {New Point(5, 1)}
         comunes.Buscar_Dato_Arreglo(mayores, 4, menos)
         Assert.Equal(1, mayores.Count)
