@@ -243,7 +243,7 @@ Partial Public Class Comunes
                             ' columns.
                             contador_referencias = DT_Parciales.Rows(index)("numero_parcial")
                             If facultad = Comunes.DERECHO Then
-                                calificaciones = calificaciones + Acumula_Tipo_Calificacion(DT_Parciales.Rows(index)("calificacion"), contador_lit, i, j)
+                                calificaciones = calificaciones + Acumula_Tipo_Calificacion(DT_Parciales.Rows(index)("calificacion").ToString(), contador_lit, i, j)
                                 contador_calif = contador_calif + 1
                             End If
 

@@ -153,6 +153,13 @@ Public Class CapturaTests
         comunes.Busca_Faltas_Calificaciones_ParcialesxClaveUnica2(parciales, "1", corto, TE.PARCIAL2, False, 0, 0, 0, ECO, False, False, e, 2019, "001")
         Assert.Equal("Error al buscar calificaciones", e)
         Assert.Equal("8", corto(0))
+        ' A partial not yet graded (null) counts as blank and the later partials still fill.
+        Dim nulo = Tabla("clave_tipo_examen,clave_unica,numero_parcial,calificacion,numero_faltas", {8, "1", 1, DBNull.Value, 0}, {8, "1", 2, "7", 1})
+        Dim fila = Tabla("parcial_1,faltas_parcial_1,parcial_2,faltas_parcial_2").NewRow, s = 0.0, n As Short = 0
+        e = ""
+        comunes.Busca_Faltas_Calificaciones_ParcialesxClaveUnica2(nulo, "1", fila, TE.PARCIAL2, False, s, n, 0, DER, False, False, e, 2019, "001")
+        Assert.Equal({"", 7.0, 2S}, {e, s, n})
+        Assert.Equal("7", fila(2))
     End Sub
 
     Private Function Ordinario(leidas As Short, ordinario_ As Boolean, lit As Short, suma As Double, cal As String, modalidad As Object, facultad As String, grado As Char, web As Boolean) As DataRow()
