@@ -226,12 +226,12 @@ Partial Public Class Comunes
         , ByRef existen_calificaciones As Boolean, ByRef calificaciones As Double, ByRef contador_calif As Int16, ByRef contador_lit As Int16, ByVal facultad As String, _
         ByVal ordinario As Boolean, ByVal esWeb As Boolean, ByRef [Error] As String, ByVal clavePlanEstudios As Int16, ByVal claveCarrera As String) As DataRow
 
-        Dim i, j As Int16
-        Dim contador_referencias As Int16
+        Dim contador_num, contador_error As Int16
+        Dim numero_parcial As Int16
 
-        i = 0
-        j = 0
-        contador_referencias = 0
+        contador_num = 0
+        contador_error = 0
+        numero_parcial = 0
         Try
 
             If Not DT_Parciales Is Nothing Then
@@ -241,19 +241,19 @@ Partial Public Class Comunes
                             ' numero_parcial picks the target columns. For example, 2 fills
                             ' parcial_2 and faltas_parcial_2, so the row must already have those
                             ' columns.
-                            contador_referencias = DT_Parciales.Rows(index)("numero_parcial")
+                            numero_parcial = DT_Parciales.Rows(index)("numero_parcial")
                             If facultad = Comunes.DERECHO Then
-                                calificaciones = calificaciones + Acumula_Tipo_Calificacion(DT_Parciales.Rows(index)("calificacion").ToString(), contador_lit, i, j)
+                                calificaciones = calificaciones + Acumula_Tipo_Calificacion(DT_Parciales.Rows(index)("calificacion").ToString(), contador_lit, contador_num, contador_error)
                                 contador_calif = contador_calif + 1
                             End If
 
                             If Not esWeb Then
-                                renglon("parcial_" + contador_referencias.ToString) = DT_Parciales.Rows(index)("calificacion")
-                                renglon("faltas_parcial_" + contador_referencias.ToString) = DT_Parciales.Rows(index)("numero_faltas")
+                                renglon("parcial_" + numero_parcial.ToString) = DT_Parciales.Rows(index)("calificacion")
+                                renglon("faltas_parcial_" + numero_parcial.ToString) = DT_Parciales.Rows(index)("numero_faltas")
                             End If
 
                             ' Valida si la calificacion extra ordinaria tambien fue capturada en el sistema, para poder validar que falta la captura de la calificaicon ordinaria
-                            If CType(obj_tipo_examen, Int16) = contador_referencias AndAlso ordinario = False Then
+                            If CType(obj_tipo_examen, Int16) = numero_parcial AndAlso ordinario = False Then
                                 existen_calificaciones = True
                             End If
                         End If

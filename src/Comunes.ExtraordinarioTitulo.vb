@@ -129,8 +129,8 @@ Partial Public Class Comunes
         Try
             If Not DT_Parciales Is Nothing Then
                 If DT_Parciales.Rows.Count > 0 Then
-                    Dim cont_literal As Short = 0
                     Dim cont_num As Short = 0
+                    Dim cont_error As Short = 0
                     For i As Short = 0 To DT_Parciales.Rows.Count - 1
                         If DT_Parciales.Rows(i).Item("clave_unica") = clave_unica Then
                             If DT_Parciales.Rows(i).Item("clave_tipo_examen") = 8 Then
@@ -140,7 +140,7 @@ Partial Public Class Comunes
                                     ' NP/SD tally, while the numeric and error tallies go into the
                                     ' two locals and are not returned. contador_calif counts every
                                     ' matching row, whatever its kind.
-                                    calificaciones = calificaciones + Acumula_Tipo_Calificacion(DT_Parciales.Rows(i).Item("calificacion").ToString(), contador_lit, cont_literal, cont_num)
+                                    calificaciones = calificaciones + Acumula_Tipo_Calificacion(DT_Parciales.Rows(i).Item("calificacion").ToString(), contador_lit, cont_num, cont_error)
                                     contador_calif = contador_calif + 1
                                 End If
                             End If
@@ -162,14 +162,14 @@ Partial Public Class Comunes
         Try
             If Not DT_Parciales Is Nothing Then
                 If DT_Parciales.Rows.Count > 0 Then
-                    Dim cont_literal As Short = 0
                     Dim cont_num As Short = 0
+                    Dim cont_error As Short = 0
                     For i As Short = 0 To DT_Parciales.Rows.Count - 1
                         If DT_Parciales.Rows(i).Item("clave_unica") = clave_unica Then
 
                             If DT_Parciales.Rows(i).Item("clave_tipo_examen") = 8 Then
 
-                                calificaciones = calificaciones + Acumula_Tipo_Calificacion(DT_Parciales.Rows(i).Item("calificacion").ToString(), contador_lit, cont_literal, cont_num)
+                                calificaciones = calificaciones + Acumula_Tipo_Calificacion(DT_Parciales.Rows(i).Item("calificacion").ToString(), contador_lit, cont_num, cont_error)
                                 contador_calif = contador_calif + 1
 
 
@@ -221,7 +221,7 @@ Partial Public Class Comunes
                                                  ByVal calificaciones As Double, ByVal contador_calif As Short, ByVal facultad As String, ByVal num_examenes As Short, _
                                                  ByVal contador_lit As Short, ByVal lclave_materia_kardex As ArrayList, ByRef [error] As String, ByVal claveUnica As String, ByVal plan As Short, ByVal carrera As String, ByVal generacion As Short) As String
 
-        Dim valor2 As String = ""
+        Dim calificacion_extra As String = ""
         Try
 
             Dim exento As Boolean = False
@@ -256,7 +256,7 @@ Partial Public Class Comunes
                                         mostrar_alumno = True
                                         ' When several matching PARCIAL2 rows exist, the last one
                                         ' scanned wins. If none match, "" is returned.
-                                        valor2 = DT_Kardex.Rows(i).Item("calificacion")
+                                        calificacion_extra = DT_Kardex.Rows(i).Item("calificacion")
                                         If facultad = CARHS AndAlso (DT_Kardex.Rows(i).Item("id_modalidad_sd") = TIPOSEXAMEN_MEDICINA.PARCIAL2) OrElse _
                                               facultad = ENFERMERIA AndAlso DT_Kardex.Rows(i).Item("id_modalidad_sd") = TIPOSEXAMEN_MEDICINA.PARCIAL2 Then
                                             existen_calificaciones_extra = True
@@ -292,7 +292,7 @@ Partial Public Class Comunes
         Catch ex As Exception
             [error] = "Error al buscar calificaciones."
         End Try
-        Return valor2
+        Return calificacion_extra
     End Function
     Public Function Busca_Calificaciones_Titulo_KardexClaveUnica2(ByVal DT_Kardex As DataTable, ByVal obj_tipo_examen As TIPOSEXAMEN_MEDICINA, ByRef existen_calificaciones As Boolean, ByRef mostrar_alumno As Boolean, _
                                                   ByVal calificaciones As Double, ByVal contador_calif As Short, ByVal facultad As String, ByVal num_examenes As Short, _

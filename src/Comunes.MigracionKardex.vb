@@ -733,15 +733,14 @@ siguienteI:
         'Buscar si hay Correcciones
         If Not lista_correcciones Is Nothing AndAlso lista_correcciones.Count > 0 AndAlso Not CType(lista_correcciones.Item(1), ArrayList) Is Nothing AndAlso CType(lista_correcciones.Item(1), ArrayList).Count > 0 Then
 
-            Dim dttb_arr As ArrayList = CType(lista_correcciones.Item(1), ArrayList)
+            Dim correcciones As ArrayList = CType(lista_correcciones.Item(1), ArrayList)
             Dim obj As CORRECIONES
 
-            For i As Int16 = 0 To dttb_arr.Count - 1
-                obj = dttb_arr.Item(i)
+            For i As Int16 = 0 To correcciones.Count - 1
+                obj = correcciones.Item(i)
 
                 If obj.clave_unica = clave_unica Then
 
-                    obj = dttb_arr.Item(i)
                     Return obj.calificacion
                 End If
             Next
@@ -762,15 +761,14 @@ siguienteI:
         'Buscar si hay Correcciones
         If Not lista_correcciones Is Nothing AndAlso lista_correcciones.Count > 0 AndAlso Not CType(lista_correcciones.Item(0), ArrayList) Is Nothing AndAlso CType(lista_correcciones.Item(0), ArrayList).Count > 0 Then
 
-            Dim dttb_arr As ArrayList = CType(lista_correcciones.Item(0), ArrayList)
+            Dim correcciones As ArrayList = CType(lista_correcciones.Item(0), ArrayList)
             Dim obj As CORRECIONES
 
-            For i As Int16 = 0 To dttb_arr.Count - 1
-                obj = dttb_arr.Item(i)
+            For i As Int16 = 0 To correcciones.Count - 1
+                obj = correcciones.Item(i)
 
                 If obj.clave_unica = clave_unica Then
                     indice = i
-                    obj = dttb_arr.Item(i)
                     Return obj.calificacion.Trim
                 End If
             Next

@@ -28,20 +28,20 @@ Partial Public Class Comunes
         Dim tabla As DataTable = Nothing
 
         Dim calif_validada_no_promediar As String = ""
-        Dim publicacion_sd As Boolean = False
-        Dim publicacion_ct As Boolean = False
+        Dim es_valida As Boolean = False
+        Dim insertar As Boolean = False
 
         'En la tabla ALUMNOS_CALIFICACIONES.
         '"calif" se mete en el campo de CALIF.
         calif_validada_no_promediar = _
             Regresa_CalificacionxParcial_Final2( _
-                no_parcial, calif, publicacion_sd, publicacion_ct, _
+                no_parcial, calif, es_valida, insertar, _
                     nivel_materia, nivel_servicio_social, area_materia, _
                         obj_tipo_examen, ordinario, facultad, False, col_modificando, plan, carrera)
 
-        ' The database is touched only when the validation call leaves publicacion_sd or
-        ' publicacion_ct True. Otherwise the grade is rejected with MAL and nothing is sent.
-        If publicacion_sd = True OrElse publicacion_ct = True Then
+        ' The database is touched only when the validation call leaves es_valida or
+        ' insertar True. Otherwise the grade is rejected with MAL and nothing is sent.
+        If es_valida = True OrElse insertar = True Then
 
             Try
 
@@ -206,18 +206,18 @@ Partial Public Class Comunes
         Dim tabla As DataTable = Nothing
 
         Dim calif_validada_no_promediar As String = ""
-        Dim publicacion_sd As Boolean = False
-        Dim publicacion_ct As Boolean = False
+        Dim es_valida As Boolean = False
+        Dim insertar As Boolean = False
 
         'En la tabla ALUMNOS_CALIFICACIONES.
         '"calif" se mete en el campo de CALIF.
         calif_validada_no_promediar = _
             Regresa_CalificacionxParcial_Final2( _
-                no_parcial, calif, publicacion_sd, publicacion_ct, _
+                no_parcial, calif, es_valida, insertar, _
                     nivel_materia, nivel_servicio_social, area_materia, _
                         obj_tipo_examen, ordinario, facultad, False, col_modificando, plan, carrera)
 
-        If publicacion_sd = True OrElse publicacion_ct = True Then
+        If es_valida = True OrElse insertar = True Then
 
             Try
 
@@ -562,7 +562,7 @@ Partial Public Class Comunes
         Dim contador As Short = 0
         Dim parciales As New ArrayList
         Dim no_calif As New ArrayList
-        Dim No_alumnos_faltan As Boolean = False
+        Dim hayParcialesMenos As Boolean = False
         hayParcialesMas = False
 
         lparciales_menos = New ArrayList
@@ -596,7 +596,7 @@ Partial Public Class Comunes
                 ' listed.
                 If contador < parcialesxmateria Then
                     lparciales_menos.Add(CStr(DT_Claves_Unicas.Rows(j)(0)))
-                    No_alumnos_faltan = True
+                    hayParcialesMenos = True
                 ElseIf contador > parcialesxmateria Then
                     lparciales_menos.Add(CStr(DT_Claves_Unicas.Rows(j)(0)))
                     hayParcialesMas = True
@@ -609,7 +609,7 @@ Partial Public Class Comunes
 
         End Try
 
-        If No_alumnos_faltan = True _
+        If hayParcialesMenos = True _
           AndAlso hayParcialesMas = False Then
             ' The desktop text ends in a yes/no question so the form can ask whether to average
             ' anyway. The web text omits the question.
@@ -644,7 +644,7 @@ Partial Public Class Comunes
         Dim contador As Short = 0
         Dim parciales As New ArrayList
         Dim no_calif As New ArrayList
-        Dim No_alumnos_faltan As Boolean = False
+        Dim hayParcialesMenos As Boolean = False
         hayParcialesMas = False
 
         lparciales_menos = New ArrayList
@@ -680,7 +680,7 @@ Partial Public Class Comunes
                 ' lparciales_menos.
                 If contador < parcialesxmateria Then
                     lparciales_menos.Add(CStr(DT_Claves_Unicas.Rows(j)(0)))
-                    No_alumnos_faltan = True
+                    hayParcialesMenos = True
                 ElseIf contador > parcialesxmateria Then
                     lparciales_menos.Add(CStr(DT_Claves_Unicas.Rows(j)(0)))
                     hayParcialesMas = True
@@ -693,7 +693,7 @@ Partial Public Class Comunes
 
         End Try
 
-        If No_alumnos_faltan = True _
+        If hayParcialesMenos = True _
           AndAlso hayParcialesMas = False Then
             If esWeb = False Then
                 Return "Existen Alumnos que NO tienen TODOS los PARCIALES." _

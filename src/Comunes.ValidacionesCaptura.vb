@@ -232,7 +232,7 @@ Partial Public Class Comunes
     ''' </summary>
     Private Function Validar_Fecha_Semestre(ByVal DT_fechas_ciclo_escolar As DataTable, ByVal ciclo As String, ByVal periodo As String, ByVal fecha_capturada As String, ByVal cadena_fecha As String) As String
 
-        Dim fecha_comparar As String = ""
+        Dim mensaje_error As String = ""
 
         For i As Short = 0 To DT_fechas_ciclo_escolar.Rows.Count - 1
             If DT_fechas_ciclo_escolar.Rows(i).Item("clave_ciclo_escolar") = ciclo Then
@@ -263,18 +263,18 @@ Partial Public Class Comunes
                     ' fin_semestre. A date equal to either bound is accepted.
                     If periodo = "S1" OrElse periodo = "IV" OrElse periodo = "VE" Then
                         If CDate(fecha_capturada).ToShortDateString < CDate(fecha_inicio.ToShortDateString) Then
-                            fecha_comparar = "La fecha de " & cadena_fecha & " no puede ser menor que: " & vbNewLine & vbNewLine & fecha_inicio.ToShortDateString
+                            mensaje_error = "La fecha de " & cadena_fecha & " no puede ser menor que: " & vbNewLine & vbNewLine & fecha_inicio.ToShortDateString
                             Exit For
                         ElseIf CDate(fecha_capturada).ToShortDateString > CDate(CDate(DT_fechas_ciclo_escolar.Rows(i).Item("fin_semestre")).ToShortDateString) Then
-                            fecha_comparar = "La fecha de " & cadena_fecha & " no puede ser mayor que el fin de semestre: " & vbNewLine & vbNewLine & CDate(DT_fechas_ciclo_escolar.Rows(i).Item("fin_semestre")).ToLongDateString.ToUpper
+                            mensaje_error = "La fecha de " & cadena_fecha & " no puede ser mayor que el fin de semestre: " & vbNewLine & vbNewLine & CDate(DT_fechas_ciclo_escolar.Rows(i).Item("fin_semestre")).ToLongDateString.ToUpper
                             Exit For
                         End If
                     ElseIf periodo = "S2" Then
                         If CDate(fecha_capturada).ToShortDateString < CDate(fecha_inicio.ToShortDateString) Then
-                            fecha_comparar = "La fecha de " & cadena_fecha & " no puede ser menor que: " & vbNewLine & vbNewLine & fecha_inicio.ToShortDateString
+                            mensaje_error = "La fecha de " & cadena_fecha & " no puede ser menor que: " & vbNewLine & vbNewLine & fecha_inicio.ToShortDateString
                             Exit For
                         ElseIf CDate(fecha_capturada).ToShortDateString > CDate(CDate(DT_fechas_ciclo_escolar.Rows(i).Item("fin_semestre")).ToShortDateString) Then
-                            fecha_comparar = "La fecha de " & cadena_fecha & " no puede ser mayor que el fin de semestre: " & vbNewLine & vbNewLine & CDate(DT_fechas_ciclo_escolar.Rows(i).Item("fin_semestre")).ToLongDateString.ToUpper
+                            mensaje_error = "La fecha de " & cadena_fecha & " no puede ser mayor que el fin de semestre: " & vbNewLine & vbNewLine & CDate(DT_fechas_ciclo_escolar.Rows(i).Item("fin_semestre")).ToLongDateString.ToUpper
                             Exit For
                         End If
                     End If
@@ -283,7 +283,7 @@ Partial Public Class Comunes
             End If
         Next
 
-        Return fecha_comparar
+        Return mensaje_error
 
     End Function
 
@@ -292,22 +292,22 @@ Partial Public Class Comunes
     ''' </summary>
     Public Function Compara_Fecha(ByVal fecha_aplicacion As String, ByVal cadena_fecha_aplicacion As String, ByVal fecha_entrega As String, ByVal cadena_fecha_entrega As String) As String
 
-        Dim fecha_comparar As String = ""
+        Dim mensaje_error As String = ""
 
         Try
             Dim fecha1 As Date = CDate(fecha_aplicacion).ToShortDateString
             Dim fecha2 As Date = CDate(fecha_entrega).ToShortDateString
 
             If fecha1 > fecha2 Then
-                fecha_comparar = "No es posible seleccionar la fecha " & cadena_fecha_aplicacion & " posterior a la fecha " & cadena_fecha_entrega
+                mensaje_error = "No es posible seleccionar la fecha " & cadena_fecha_aplicacion & " posterior a la fecha " & cadena_fecha_entrega
             End If
 
         Catch ex As Exception
-            fecha_comparar = "error al validar las fechas"
+            mensaje_error = "error al validar las fechas"
         End Try
 
 
-        Return fecha_comparar
+        Return mensaje_error
 
     End Function
 
@@ -559,8 +559,7 @@ Partial Public Class Comunes
 
         Dim mensaje_fechas As String = ""
         Dim mensaje_fechas_caputadas As String = ""
-        Dim num_parciales_menos_uno As Short = 1
-        Dim numero_parcial_menos_uno As Short = numero_parcial - num_parciales_menos_uno
+        Dim numero_parcial_menos_uno As Short = numero_parcial - 1
 
         ' sqlconexion must be closed on entry, because the query opens it and closes it again.
         Dim DS_datos_buscar As DataSet = Regresa_Fechas_Examenes_BD(clave_materia, clave_grupo, rpe_profesor, clave_ciclo_escolar, periodo, mensaje_fechas, sqlconexion)
@@ -602,7 +601,7 @@ Partial Public Class Comunes
                 If mensaje_fechas_caputadas = "" Then
                     ' Runs from numero_parcial - 1 down to 1, so it is empty when numero_parcial
                     ' is 1.
-                    For i As Short = numero_parcial - num_parciales_menos_uno To num_parciales_menos_uno Step -1
+                    For i As Short = numero_parcial_menos_uno To 1 Step -1
                         mensaje_fechas_caputadas = Compara_FechasxNumeroParcial(DS_datos_buscar, TABLA_FECHAS.PARC, fecha_entrega_Calificaciones, fecha_aplicacion_examen, TIPO_COMPARACION.MAYOR, facultad, i, validarFechaEntrega)
                         If mensaje_fechas_caputadas <> "" Then
                             Return mensaje_fechas_caputadas
@@ -632,7 +631,7 @@ Partial Public Class Comunes
                 End If
 
                 If mensaje_fechas_caputadas = "" Then
-                    For i As Short = numero_parcial - num_parciales_menos_uno To num_parciales_menos_uno Step -1
+                    For i As Short = numero_parcial_menos_uno To 1 Step -1
                         mensaje_fechas_caputadas = Compara_FechasxNumeroParcial(DS_datos_buscar, TABLA_FECHAS.PARC, fecha_entrega_Calificaciones, fecha_aplicacion_examen, TIPO_COMPARACION.MAYOR, facultad, i, validarFechaEntrega)
                         If mensaje_fechas_caputadas <> "" Then
                             Return mensaje_fechas_caputadas
