@@ -478,7 +478,7 @@ Partial Public Class Comunes
                 ' An empty grade is accepted as blank and inserted without calling EsValida_Final,
                 ' so es_valida keeps the caller's value.
                 If calif IsNot DBNull.Value AndAlso calif IsNot Nothing AndAlso calif <> "" Then
-                    cal = Formatear_Calificacion_WEB(calif.ToString.Trim(), facultad, tipo_examen, ordinario, True)
+                    cal = Formatear_Calificacion_WEB(calif.Trim(), facultad, tipo_examen, ordinario, True)
                     es_valida = EsValida_Final(cal, area_materia, nivel_servicio_social, nivel_materia, 5)
                     If es_valida = True Then
                         insertar = True

@@ -439,10 +439,6 @@ Partial Public Class Comunes
                                                     ByRef hayParcialesMas As Boolean, _
                                                     ByRef lparciales_menos As ArrayList, ByVal lParcialesBuscar As ArrayList, ByVal morosos As Int16) As String
 
-        Dim contador_parciales As Int16 = 0
-        Dim lclaves_menos As New ArrayList
-        Dim lclaves_mas As New ArrayList
-        Dim hayParcialesMenos As Boolean = False
 
         hayParcialesMas = False
         lparciales_menos = New ArrayList
@@ -483,8 +479,6 @@ Partial Public Class Comunes
 
 
         Dim contador_parciales As Int16 = 0
-        Dim lclaves_menos As New ArrayList
-        Dim lclaves_mas As New ArrayList
         Dim hayParcialesMenos As Boolean = False
         Dim msg_error As String
 

@@ -187,7 +187,6 @@ siguienteI:
     Private Function Cacular_Numero_Oportunidad_Nueva(ByVal clave_unica As String, ByVal clave_materia As String, ByVal ciclo As String, ByVal periodo As String, ByVal cadena_conexion As String, ByVal clave_tipo_examen As Int16, ByVal carrera As String, ByVal plan As Int16, ByRef oportunidad_insertar As Int16, ByRef tipo_examen_insertar As Int16, ByVal insertar_kardex As Boolean, ByVal parcialesxmateria As Int16, ByVal generacion As Int16) As Int16
         Dim mensaje_calculo As String = ""
         Dim esta_kardex As Int16 = Nothing
-        Dim total_calificaciones As Int16 = Nothing
         ' Nothing for Int16 is 0, so both outputs start at 0. Only oportunidad_insertar is set
         ' again by the calculation.
         oportunidad_insertar = Nothing : tipo_examen_insertar = Nothing
@@ -437,7 +436,6 @@ siguienteI:
                                                ByRef obj_tipo_examen_tmp As Int16, _
                                                ByRef numero_asistencias As Int16)
 
-        Dim esta_kardex As Int16 = 0
 
         'Calcular el Numero de Oportunidad del Alumno 
         Cacular_Numero_Oportunidad_Nueva(clave_unica, _

@@ -431,7 +431,6 @@ Partial Public Class Comunes
                                            ByVal calificacionValidadaSinPonderacion As String) _
                                            As String
 
-        Dim modalidad As String = ""
         Dim c_final As Double = 0
 
         If Not calificacion Is DBNull.Value _
@@ -560,8 +559,6 @@ Partial Public Class Comunes
         Dim i As Short
         Dim j As Short
         Dim contador As Short = 0
-        Dim parciales As New ArrayList
-        Dim no_calif As New ArrayList
         Dim hayParcialesMenos As Boolean = False
         hayParcialesMas = False
 
@@ -642,8 +639,6 @@ Partial Public Class Comunes
         Dim i As Short
         Dim j As Short
         Dim contador As Short = 0
-        Dim parciales As New ArrayList
-        Dim no_calif As New ArrayList
         Dim hayParcialesMenos As Boolean = False
         hayParcialesMas = False
 

@@ -79,7 +79,6 @@ Partial Public Class Comunes
     ''Funcion que valida que la ponderacion obtenida en sic coincide con lo que existe en la BD
     Public Function Validar_Examenes_Capturados_vs_Ponderacion_Capturada(ByVal lista_parciales_encontrados As ArrayList, ByVal DS_Ponderaciones As DataSet,
                                                                          ByVal parcialesxmateria As Short) As Boolean
-        Dim msg As String = ""
         Dim automatica As Boolean = False
 
         Dim lista_ponderacion As New ArrayList
@@ -244,7 +243,6 @@ Partial Public Class Comunes
                 End If
             Next
         Catch ex As Exception
-            Dim err As String = ex.ToString
         End Try
     End Sub
 
@@ -269,7 +267,6 @@ Partial Public Class Comunes
                 End If
             Next
         Catch ex As Exception
-            Dim err As String = ex.ToString
         End Try
     End Sub
 
@@ -370,7 +367,6 @@ Partial Public Class Comunes
 
     'Funcion que nos regresa la modalidad de s.d para medicina
     Public Function Regresa_Modalidad_SD_MEDICINA(ByVal calificacion As String) As String 'ESTOMA, HABITAT
-        Dim ponderacion As String = ""
         Dim mayor As Double = 0
         ' A Nothing or empty grade gives RM.
         If calificacion IsNot DBNull.Value AndAlso calificacion IsNot Nothing AndAlso calificacion <> "" Then
@@ -455,7 +451,6 @@ Partial Public Class Comunes
                                                            ByRef errore As String, ByVal cadena As String, ByVal clave_tipo_examen As Short,
                                                            ByVal dataTablee As DataTable) As DataSet
         Dim conexion As New SqlClient.SqlConnection(cadena)
-        Dim DT As New DataTable
         Dim da As New SqlClient.SqlDataAdapter("Regresa_CalificacionesxClaveMateria2", conexion)
         Dim ds As DataSet = Nothing
         Try
