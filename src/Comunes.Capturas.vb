@@ -294,7 +294,7 @@ Partial Public Class Comunes
             For j As Int16 = 0 To DS_Datos.Tables(1).Rows.Count - 1
                 If DS_Datos.Tables(0).Rows(i)("clave_unica") = DS_Datos.Tables(1).Rows(j)("clave_unica") Then
                     If DS_Datos.Tables(1).Rows(j)("numero_parcial") > 0 AndAlso _
-                     DS_Datos.Tables(1).Rows(j)("clave_tipo_examen") = 8 Then 'AQUI ES PARCIAL
+                     DS_Datos.Tables(1).Rows(j)("clave_tipo_examen") = TEXAMENPARCIAL.PARCIAL Then 'AQUI ES PARCIAL
                         num_parciales = num_parciales + 1
                         existen_parciales = 1
                     End If
@@ -471,7 +471,7 @@ Partial Public Class Comunes
                         End If
                     Else '' para este caso no debo preguntar las oportunidades
                         If CShort(DT_Fecha.Rows(i)("numero_parcial")) = obj_tipo_examen AndAlso _
-                          CShort(DT_Fecha.Rows(i)("clave_tipo_examen")) = 8 AndAlso _
+                          CShort(DT_Fecha.Rows(i)("clave_tipo_examen")) = TEXAMENPARCIAL.PARCIAL AndAlso _
                           DT_Fecha.Rows(i)("clave_materia").ToString() = clave_materia Then
                             Regresa_Fecha_CDate(DT_Fecha.Rows(i), fecha_return_acta, fecha_return_entrega, False, indice_tabla)
                             Exit For
@@ -560,7 +560,7 @@ Partial Public Class Comunes
 
 #Region "Consulta_Capturas_BD_Regularizacion_Pasantia"
     ''' <summary>
-    ''' Only PARCIAL4 and PARCIAL5 choose a procedure. Any other type leaves cms as Nothing, and
+    ''' Only REGULAR and PASANTIA choose a procedure. Any other type leaves cms as Nothing, and
     ''' setting CommandType then throws outside the Try.
     ''' </summary>
     Public Function Consulta_Capturas_Regu_Pasantia_BD(ByVal ciclo As String,
@@ -573,9 +573,9 @@ Partial Public Class Comunes
                                          ByRef mensaje As String) As DataSet
         Dim cnn As New SqlConnection(cadena)
         Dim cms As SqlDataAdapter = Nothing
-        If obj_tipo_examen = TIPOSEXAMEN_MEDICINA.PARCIAL4 Then
+        If obj_tipo_examen = TIPOSEXAMEN_MEDICINA.REGULAR Then
             cms = New SqlDataAdapter("Consulta_Capturas_Regu", cnn)
-        ElseIf obj_tipo_examen = TIPOSEXAMEN_MEDICINA.PARCIAL5 Then
+        ElseIf obj_tipo_examen = TIPOSEXAMEN_MEDICINA.PASANTIA Then
             cms = New SqlDataAdapter("Consulta_Capturas_Pasantia", cnn)
         End If
         Dim datos As DataSet = Nothing
@@ -660,7 +660,7 @@ Partial Public Class Comunes
     End Sub
 
     ''' <summary>
-    ''' The rules depend on the faculty. Derecho or Huasteca with PARCIAL3 passes only when RA is
+    ''' The rules depend on the faculty. Derecho or Huasteca with TITULO passes only when RA is
     ''' "ET". Faculties other than Derecho and Medicina go to CalificacionesTitulo. The rest check
     ''' SD, then NP, then the number. A blank grade returns False.
     ''' </summary>
@@ -677,8 +677,8 @@ Partial Public Class Comunes
                                               ByVal claveCarrera As String) As Boolean
         Try
             If calificacion.Trim() <> "" AndAlso calificacion.Trim().Length > 0 Then
-                If (tipo_examen = TIPOSEXAMEN_MEDICINA.PARCIAL3 AndAlso facultad = DERECHO) OrElse _
-                   (tipo_examen = TIPOSEXAMEN_MEDICINA.PARCIAL3 AndAlso facultad = HUASTECA) Then
+                If (tipo_examen = TIPOSEXAMEN_MEDICINA.TITULO AndAlso facultad = DERECHO) OrElse _
+                   (tipo_examen = TIPOSEXAMEN_MEDICINA.TITULO AndAlso facultad = HUASTECA) Then
                     If RA = "ET" Then
                         Return True
                     End If
@@ -696,11 +696,11 @@ Partial Public Class Comunes
                             Return False
                         End If
                     Else
-                        ' For Medicina, modalidad_sd 4 rejects and 3 requires the TIT result. Any
+                        ' For Medicina, modalidad_sd RM rejects and ET requires the TIT result. Any
                         ' other value falls through to the final False.
-                        If modalidad_sd = 4 Then
+                        If modalidad_sd = TIPO_SD.RM Then
                             Return False
-                        ElseIf modalidad_sd = 3 Then
+                        ElseIf modalidad_sd = TIPO_SD.ET Then
                             If Valida_Tipo_Examen_Derecho2(contador_lit, calificaciones, clavePlanEstudios) = TIPO_EXAM.TIT Then
                                 Return True
                             Else

@@ -374,8 +374,8 @@ Partial Public Class Comunes
                         If calificacion = "-1" Then
                             Return Comunes.TIPO_PONDERACION.TOTAL_PERO_SIN_GRUPO_ANTERIOR
                         ElseIf calificacion = "-2" Then
-                            If tipoExamen = 2 Then
-                            ElseIf tipoExamen = 3 Then
+                            If tipoExamen = TIPOSEXAMEN_MEDICINA.EXTRAORDINARIO Then
+                            ElseIf tipoExamen = TIPOSEXAMEN_MEDICINA.TITULO Then
                             End If
                             Return Comunes.TIPO_PONDERACION.TOTAL_PERO_CALIFICACIONES_ANTERIORES
                         Else
@@ -493,7 +493,7 @@ Partial Public Class Comunes
                     ' Si examan final ( extra ordinario (2)) y el de titulo ( extra ordinario ( 3) existen examenes del tipo que se esta buscacando y no encontro ninguna calificacion
                     ' Manda errorR si se encuentra alguna calificacin , esto quiere decir que todava no publica el alumno las calificaciones del tipo de examen que se le quiere ponderar
                     ' Esta pantalla por el momento es para el caso de derecho nada ms.
-                    If tipoExamen = 2 Then 'Extra ordinario
+                    If tipoExamen = TIPOSEXAMEN_MEDICINA.EXTRAORDINARIO Then 'Extra ordinario
                         ' Table 3 must report exams of this type before table 2 is checked. When
                         ' table 3 reports some but table 2 is zero, control reaches the final
                         ' "0.0".

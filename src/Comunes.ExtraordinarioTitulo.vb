@@ -122,7 +122,7 @@ Partial Public Class Comunes
     ''' <summary>
     ''' Adds to the ByRef totals without resetting them, so the caller seeds them. Only
     ''' clave_tipo_examen 8 rows for this student are summed, and only when obj_tipo_examen is
-    ''' PARCIAL3; any other type leaves the totals untouched. An exception stops the scan silently
+    ''' TITULO; any other type leaves the totals untouched. An exception stops the scan silently
     ''' and keeps whatever was added before it.
     ''' </summary>
     Public Sub Busca_DatosParciales_para_Titulo_MEDICINAxClaveUnica(ByVal DT_Parciales As DataTable, ByVal clave_unica As String, ByVal obj_tipo_examen As TIPOSEXAMEN_MEDICINA, ByRef calificaciones As Double, ByRef contador_calif As Short, ByRef contador_lit As Short)
@@ -133,8 +133,8 @@ Partial Public Class Comunes
                     Dim cont_error As Short = 0
                     For i As Short = 0 To DT_Parciales.Rows.Count - 1
                         If DT_Parciales.Rows(i).Item("clave_unica") = clave_unica Then
-                            If DT_Parciales.Rows(i).Item("clave_tipo_examen") = 8 Then
-                                If obj_tipo_examen = TIPOSEXAMEN_MEDICINA.PARCIAL3 Then
+                            If DT_Parciales.Rows(i).Item("clave_tipo_examen") = TEXAMENPARCIAL.PARCIAL Then
+                                If obj_tipo_examen = TIPOSEXAMEN_MEDICINA.TITULO Then
 
                                     ' The counters are passed shifted. contador_lit receives the
                                     ' NP/SD tally, while the numeric and error tallies go into the
@@ -167,7 +167,7 @@ Partial Public Class Comunes
                     For i As Short = 0 To DT_Parciales.Rows.Count - 1
                         If DT_Parciales.Rows(i).Item("clave_unica") = clave_unica Then
 
-                            If DT_Parciales.Rows(i).Item("clave_tipo_examen") = 8 Then
+                            If DT_Parciales.Rows(i).Item("clave_tipo_examen") = TEXAMENPARCIAL.PARCIAL Then
 
                                 calificaciones = calificaciones + Acumula_Tipo_Calificacion(DT_Parciales.Rows(i).Item("calificacion").ToString(), contador_lit, cont_num, cont_error)
                                 contador_calif = contador_calif + 1
@@ -236,35 +236,35 @@ Partial Public Class Comunes
                         For j As Short = 0 To len
                             If ((claveUnica = DT_Kardex.Rows(i).Item("clave_unica")) AndAlso (plan = DT_Kardex.Rows(i).Item("cve_plan_estudios")) AndAlso (carrera = DT_Kardex.Rows(i).Item("cve_carrera")) AndAlso (generacion = DT_Kardex.Rows(i).Item("generacion"))) AndAlso lclave_materia_kardex(j) = DT_Kardex.Rows(i).Item("clave_materia") Then
                                 Select Case DT_Kardex.Rows(i).Item("clave_tipo_examen")
-                                    Case TIPOSEXAMEN_MEDICINA.PARCIAL1
+                                    Case TIPOSEXAMEN_MEDICINA.ORDINARIO
                                         If Valida_Calificacion_ExtraOrdinario2(DT_Kardex.Rows(i).Item("calificacion"), contador_calif, num_examenes, contador_lit, calificaciones, facultad, plan, carrera) Then
                                             exento = True
                                             mostrar_alumno = True
                                         End If
                                         ' AndAlso binds tighter than OrElse, so this reads as
-                                        ' (CARHS and modalidad PARCIAL2) or (ENFERMERIA and
-                                        ' modalidad PARCIAL2).
-                                        If facultad = CARHS AndAlso (DT_Kardex.Rows(i).Item("id_modalidad_sd") = TIPOSEXAMEN_MEDICINA.PARCIAL2) OrElse _
-                                            facultad = ENFERMERIA AndAlso DT_Kardex.Rows(i).Item("id_modalidad_sd") = TIPOSEXAMEN_MEDICINA.PARCIAL2 Then
+                                        ' (CARHS and modalidad EE) or (ENFERMERIA and
+                                        ' modalidad EE).
+                                        If facultad = CARHS AndAlso (DT_Kardex.Rows(i).Item("id_modalidad_sd") = TIPO_SD.EE) OrElse _
+                                            facultad = ENFERMERIA AndAlso DT_Kardex.Rows(i).Item("id_modalidad_sd") = TIPO_SD.EE Then
                                             existen_calificaciones_extra = True
                                             mostrar_alumno = True
                                         End If
-                                        If TIPOSEXAMEN_MEDICINA.PARCIAL2 = DT_Kardex.Rows(i).Item("clave_tipo_examen") Then
+                                        If TIPOSEXAMEN_MEDICINA.EXTRAORDINARIO = DT_Kardex.Rows(i).Item("clave_tipo_examen") Then
                                             existen_calificaciones_extra = True
                                         End If
-                                    Case TIPOSEXAMEN_MEDICINA.PARCIAL2
+                                    Case TIPOSEXAMEN_MEDICINA.EXTRAORDINARIO
                                         mostrar_alumno = True
-                                        ' When several matching PARCIAL2 rows exist, the last one
+                                        ' When several matching EXTRAORDINARIO rows exist, the last one
                                         ' scanned wins. If none match, "" is returned.
                                         calificacion_extra = DT_Kardex.Rows(i).Item("calificacion")
-                                        If facultad = CARHS AndAlso (DT_Kardex.Rows(i).Item("id_modalidad_sd") = TIPOSEXAMEN_MEDICINA.PARCIAL2) OrElse _
-                                              facultad = ENFERMERIA AndAlso DT_Kardex.Rows(i).Item("id_modalidad_sd") = TIPOSEXAMEN_MEDICINA.PARCIAL2 Then
+                                        If facultad = CARHS AndAlso (DT_Kardex.Rows(i).Item("id_modalidad_sd") = TIPO_SD.EE) OrElse _
+                                              facultad = ENFERMERIA AndAlso DT_Kardex.Rows(i).Item("id_modalidad_sd") = TIPO_SD.EE Then
                                             existen_calificaciones_extra = True
                                             mostrar_alumno = True
                                         End If
                                         ' Inside this case the test always holds, so every
-                                        ' matching PARCIAL2 row sets the flag.
-                                        If TIPOSEXAMEN_MEDICINA.PARCIAL2 = DT_Kardex.Rows(i).Item("clave_tipo_examen") Then
+                                        ' matching EXTRAORDINARIO row sets the flag.
+                                        If TIPOSEXAMEN_MEDICINA.EXTRAORDINARIO = DT_Kardex.Rows(i).Item("clave_tipo_examen") Then
                                             existen_calificaciones_extra = True
 
                                         End If
@@ -273,11 +273,11 @@ Partial Public Class Comunes
 
                                 ' id_modalidad_sd 2 shows the student in HUASTECA and MEDICINA
                                 ' whatever the exam type of the row.
-                                If DT_Kardex.Rows(i).Item("id_modalidad_sd") = 2 AndAlso facultad = HUASTECA Then
+                                If DT_Kardex.Rows(i).Item("id_modalidad_sd") = TIPO_SD.EE AndAlso facultad = HUASTECA Then
                                     exento = True
                                     mostrar_alumno = True
                                 End If
-                                If DT_Kardex.Rows(i).Item("id_modalidad_sd") = 2 AndAlso facultad = MEDICINA Then
+                                If DT_Kardex.Rows(i).Item("id_modalidad_sd") = TIPO_SD.EE AndAlso facultad = MEDICINA Then
                                     mostrar_alumno = True
 
                                 End If
@@ -304,7 +304,7 @@ Partial Public Class Comunes
             Dim existe_parcial2 As Boolean = False
             Dim es_grupo_final As Boolean = False
             cambio_sinodal = False
-            ' This is resolved before the scan because the PARCIAL3 branch uses it to choose
+            ' This is resolved before the scan because the TITULO branch uses it to choose
             ' between copying the grade and marking an examiner change.
             cambio_sinodal = Busca_Alumno_CambioSinodal(dt_CambiosSinodal, claveUnica, rpe_profesor, es_grupo_final)
             If Not DT_Kardex Is Nothing Then
@@ -316,20 +316,20 @@ Partial Public Class Comunes
                         For j As Short = 0 To len
                             If ((claveUnica = DT_Kardex.Rows(i).Item("clave_unica")) AndAlso (plan = DT_Kardex.Rows(i).Item("cve_plan_estudios")) AndAlso (carrera = DT_Kardex.Rows(i).Item("cve_carrera")) AndAlso (generacion = DT_Kardex.Rows(i).Item("generacion"))) AndAlso lclave_materia_kardex(j) = DT_Kardex.Rows(i).Item("clave_materia") Then
                                 Select Case DT_Kardex.Rows(i).Item("clave_tipo_examen")
-                                    Case TIPOSEXAMEN_MEDICINA.PARCIAL1
+                                    Case TIPOSEXAMEN_MEDICINA.ORDINARIO
                                         ' Passes "ET" as the mode code when id_modalidad_sd is 3,
                                         ' otherwise "XX".
-                                        If Valida_Calificacion_Ordinario_para_Titulo(DT_Kardex.Rows(i).Item("calificacion"), contador_calif, num_examenes, contador_lit, calificaciones, DT_Kardex.Rows(i).Item("id_modalidad_sd"), facultad, IIf(DT_Kardex.Rows(i).Item("id_modalidad_sd") = 3, "ET", "XX"), obj_tipo_examen, clavePlanEstudios, claveCarrera) Then
+                                        If Valida_Calificacion_Ordinario_para_Titulo(DT_Kardex.Rows(i).Item("calificacion"), contador_calif, num_examenes, contador_lit, calificaciones, DT_Kardex.Rows(i).Item("id_modalidad_sd"), facultad, IIf(DT_Kardex.Rows(i).Item("id_modalidad_sd") = TIPO_SD.ET, "ET", "XX"), obj_tipo_examen, clavePlanEstudios, claveCarrera) Then
                                             exento = True
 
                                             mostrar_alumno = True
                                         End If
-                                        If DT_Kardex.Rows(i).Item("id_modalidad_sd") = 3 AndAlso DT_Kardex.Rows(i).Item("clave_tipo_examen") = 1 AndAlso facultad = ENFERMERIA Then
+                                        If DT_Kardex.Rows(i).Item("id_modalidad_sd") = TIPO_SD.ET AndAlso DT_Kardex.Rows(i).Item("clave_tipo_examen") = TIPOSEXAMEN_MEDICINA.ORDINARIO AndAlso facultad = ENFERMERIA Then
                                             exento = True
 
                                             mostrar_alumno = True
                                         End If
-                                        If DT_Kardex.Rows(i).Item("id_modalidad_sd") = 3 AndAlso DT_Kardex.Rows(i).Item("clave_tipo_examen") = 1 AndAlso facultad = CARHS Then
+                                        If DT_Kardex.Rows(i).Item("id_modalidad_sd") = TIPO_SD.ET AndAlso DT_Kardex.Rows(i).Item("clave_tipo_examen") = TIPOSEXAMEN_MEDICINA.ORDINARIO AndAlso facultad = CARHS Then
                                             exento = True
 
                                             mostrar_alumno = True
@@ -339,16 +339,16 @@ Partial Public Class Comunes
 
                                         End If
 
-                                    Case TIPOSEXAMEN_MEDICINA.PARCIAL2
+                                    Case TIPOSEXAMEN_MEDICINA.EXTRAORDINARIO
                                         If Valida_Calificacion_ExtraOrdinario_para_Titulo2(DT_Kardex.Rows(i).Item("calificacion"), contador_calif, num_examenes, contador_lit, calificaciones, facultad, plan, carrera) Then
                                             existe_parcial2 = True
 
                                             mostrar_alumno = True
                                         Else
                                             ' This depends on row order. exento is only set by
-                                            ' PARCIAL1 rows scanned earlier in this call, so a
-                                            ' PARCIAL2 that needs no retake hides the student only
-                                            ' when the PARCIAL1 row came first in DT_Kardex.
+                                            ' ORDINARIO rows scanned earlier in this call, so an
+                                            ' EXTRAORDINARIO row that needs no retake hides the student only
+                                            ' when the ORDINARIO row came first in DT_Kardex.
                                             If exento AndAlso mostrar_alumno Then
                                                 mostrar_alumno = False
                                             End If
@@ -358,7 +358,7 @@ Partial Public Class Comunes
                                             existen_calificaciones = True
 
                                         End If
-                                    Case TIPOSEXAMEN_MEDICINA.PARCIAL3
+                                    Case TIPOSEXAMEN_MEDICINA.TITULO
                                         mostrar_alumno = True
                                         If cambio_sinodal = False Then
                                             If Not esWeb Then
@@ -405,7 +405,7 @@ Partial Public Class Comunes
                     Next
                 End If
             End If
-            ' This runs after the scan, so it overrides any grade copied from PARCIAL3. When the
+            ' This runs after the scan, so it overrides any grade copied from a TITULO row. When the
             ' change is authorized for a different professor, the title cell becomes "CS". When
             ' this professor is the authorized one, the grade stays and the student is shown. Web
             ' rows are untouched here apart from mostrar_alumno.

@@ -16,9 +16,9 @@ Partial Public Class Comunes
                                                           Optional ByVal nivel_materia As Int16 = 0,
                                                           Optional ByVal area_ss As Int16 = 5) As String
         Select Case tipo_examen
-            Case TIPOSEXAMEN_MEDICINA.PARCIAL1
+            Case TIPOSEXAMEN_MEDICINA.ORDINARIO
                 If calificacion IsNot DBNull.Value AndAlso calificacion IsNot Nothing Then
-                    ' Only the first partial honours banderaServicioSocial. When it is set, both
+                    ' Only the ordinary exam honours banderaServicioSocial. When it is set, both
                     ' branches use the social-service validation whatever the faculty.
                     If facultad = Comunes.MEDICINA AndAlso banderaServicioSocial Then
 
@@ -39,28 +39,28 @@ Partial Public Class Comunes
                     insertar = True
                     Return ""
                 End If
-            Case TIPOSEXAMEN_MEDICINA.PARCIAL2
+            Case TIPOSEXAMEN_MEDICINA.EXTRAORDINARIO
                 If calificacion IsNot DBNull.Value AndAlso calificacion IsNot Nothing Then
                     Return ValidaCalificacionNormal(facultad, calificacion, claveGrado, errore, es_valida)
                 Else
                     insertar = True
                     Return ""
                 End If
-            Case TIPOSEXAMEN_MEDICINA.PARCIAL3
+            Case TIPOSEXAMEN_MEDICINA.TITULO
                 If calificacion IsNot DBNull.Value AndAlso calificacion IsNot Nothing Then
                     Return ValidaCalificacionNormal(facultad, calificacion, claveGrado, errore, es_valida)
                 Else
                     insertar = True
                     Return ""
                 End If
-            Case TIPOSEXAMEN_MEDICINA.PARCIAL4
+            Case TIPOSEXAMEN_MEDICINA.REGULAR
                 If calificacion IsNot DBNull.Value AndAlso calificacion IsNot Nothing Then
                     Return ValidaCalificacionNormal(facultad, calificacion, claveGrado, errore, es_valida)
                 Else
                     insertar = True
                     Return ""
                 End If
-            Case TIPOSEXAMEN_MEDICINA.PARCIAL5
+            Case TIPOSEXAMEN_MEDICINA.PASANTIA
                 If calificacion IsNot DBNull.Value AndAlso calificacion IsNot Nothing Then
                     Return ValidaCalificacionNormal(facultad, calificacion, claveGrado, errore, es_valida)
                 Else
@@ -225,10 +225,10 @@ Partial Public Class Comunes
                                                                       CShort(DT_CalificacionesAlumnos.Rows(i).Item("id_modalidad_sd")))
 
                         
-                        ' Only a status of 0 or NO_INSERTO adds a "clave_unica: ciclo-periodo"
+                        ' Only a status of ERROR or NO_INSERTO adds a "clave_unica: ciclo-periodo"
                         ' line. The errorr text from Actualiza_Kardex_BD goes to a temporary and
                         ' is not seen here.
-                        If obj_resultado_insercion = 0 OrElse obj_resultado_insercion = Comunes.TIPOS_INSERCION_CAL.NO_INSERTO Then
+                        If obj_resultado_insercion = Comunes.TIPOS_INSERCION_CAL.ERROR OrElse obj_resultado_insercion = Comunes.TIPOS_INSERCION_CAL.NO_INSERTO Then
                             errores &= DT_CalificacionesAlumnos.Rows(i).Item("clave_unica") & ": " & DT_CalificacionesAlumnos.Rows(i).Item("clave_ciclo_escolar") & "-" & DT_CalificacionesAlumnos.Rows(i).Item("periodo") & vbNewLine
                         End If
 
@@ -496,7 +496,7 @@ Partial Public Class Comunes
                     contador_parciales = 0
                     For j As Int16 = 0 To lParcialesBuscar.Count - 1
                         For k As Int16 = 0 To DT_Parciales.Rows.Count - 1
-                            If DT_Parciales.Rows(k).Item("clave_unica") = DT_Claves_Unicas.Rows(i)(0) AndAlso DT_Parciales.Rows(k).Item("clave_tipo_examen") = 8 AndAlso DT_Parciales.Rows(k).Item("numero_parcial") = lParcialesBuscar(j) Then
+                            If DT_Parciales.Rows(k).Item("clave_unica") = DT_Claves_Unicas.Rows(i)(0) AndAlso DT_Parciales.Rows(k).Item("clave_tipo_examen") = TEXAMENPARCIAL.PARCIAL AndAlso DT_Parciales.Rows(k).Item("numero_parcial") = lParcialesBuscar(j) Then
                                 If Not DT_Parciales.Rows(k).Item("calificacion") Is DBNull.Value AndAlso CStr(DT_Parciales.Rows(k).Item("calificacion")).Trim <> "" Then
                                     contador_parciales += 1
                                 End If
@@ -556,7 +556,7 @@ Partial Public Class Comunes
             numeroParcial = DT_Parciales.Rows(i).Item("numero_parcial")
             parcialBuscado = False
             For j As Int16 = 0 To lParcialesBuscar.Count - 1
-                If DT_Parciales.Rows(i).Item("clave_tipo_examen") = 8 AndAlso DT_Parciales.Rows(i).Item("numero_parcial") = lParcialesBuscar(j) Then
+                If DT_Parciales.Rows(i).Item("clave_tipo_examen") = TEXAMENPARCIAL.PARCIAL AndAlso DT_Parciales.Rows(i).Item("numero_parcial") = lParcialesBuscar(j) Then
                     If Not DT_Parciales.Rows(i).Item("calificacion") Is DBNull.Value AndAlso CStr(DT_Parciales.Rows(i).Item("calificacion")).Trim <> "" Then
                         parcialBuscado = True
                         Exit For

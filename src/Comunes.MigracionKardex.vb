@@ -612,11 +612,11 @@ siguienteI:
                 obj_examen = dtse_materias.Tables(0).Rows(0).Item(0)
                 Select Case obj_examen
                     'No esta publicado
-                    Case 0
+                    Case EXAMEN_PUBLICADO.NADA
                         Return 0
 
                         'El examen está publicado (regresar valor de arreglo, 0=no, 1=si)
-                    Case 1, 8, 9, 10
+                    Case EXAMEN_PUBLICADO.ORD, EXAMEN_PUBLICADO.PAR, EXAMEN_PUBLICADO.PP, EXAMEN_PUBLICADO.PO
                         ' When ordinario is False, tipo_examen is not compared here.
                         If ordinario Then
                             If obj_examen = tipo_examen Then

@@ -573,7 +573,7 @@ Partial Public Class Comunes
 
                     'Para comparar con la clave unica
                     If DT_Parciales.Rows(i)("clave_unica") = DT_Claves_Unicas.Rows(j)(0) _
-                      AndAlso DT_Parciales.Rows(i)("clave_tipo_examen") = 8 Then
+                      AndAlso DT_Parciales.Rows(i)("clave_tipo_examen") = TEXAMENPARCIAL.PARCIAL Then
 
                         'Para contar los parciales con calificacion
                         If DT_Parciales.Rows(i)("calificacion") IsNot DBNull.Value Then
@@ -658,7 +658,7 @@ Partial Public Class Comunes
 
                     'Para comparar con la Cve. Única
                     If DT_Parciales.Rows(i)("clave_unica") = DT_Claves_Unicas.Rows(j)(0) _
-                       AndAlso DT_Parciales.Rows(i)("clave_tipo_examen") = 8 Then
+                       AndAlso DT_Parciales.Rows(i)("clave_tipo_examen") = TEXAMENPARCIAL.PARCIAL Then
 
                         'Para contar los parciales con calificacion
                         If DT_Parciales.Rows(i)("calificacion") IsNot DBNull.Value Then

@@ -303,7 +303,7 @@ Partial Public Class Comunes
         ' counted nor listed.
         For o As Short = 0 To DT_Parciales.Rows.Count - 1
             If DT_Parciales.Rows(o).Item("clave_unica") = claveUnica AndAlso
-                DT_Parciales.Rows(o).Item("clave_tipo_Examen") = 8 Then
+                DT_Parciales.Rows(o).Item("clave_tipo_Examen") = TEXAMENPARCIAL.PARCIAL Then
                 If CStr(DT_Parciales.Rows(o).Item("calificacion")).Trim <> "" Then
                     If CStr(DT_Parciales.Rows(o).Item("calificacion")).ToUpper.Trim = "NP" Then
                         ' contador counts every non-blank grade; NP and SD also raise their own

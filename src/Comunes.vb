@@ -293,15 +293,15 @@ Partial Public Class Comunes
         Try
             Select Case tipo_modalidad_sd
                 Case "EO"
-                    Return 1
+                    Return TIPO_SD.EO
                 Case "EE"
-                    Return 2
+                    Return TIPO_SD.EE
                 Case "ET"
-                    Return 3
+                    Return TIPO_SD.ET
                 Case "NA2", "NA" 'NA1 ES  acredita en total y NA2 acredita en prueba escrita
-                    Return 0
+                    Return TIPO_SD.NA
                 Case "RM"
-                    Return 4
+                    Return TIPO_SD.RM
             End Select
         Catch ex As Exception
 
@@ -316,15 +316,15 @@ Partial Public Class Comunes
     Public Function Regresa_CadenaTipoSD(ByVal tipo_modalidad_sd As Short) As String
         Try
             Select Case tipo_modalidad_sd
-                Case 1
+                Case TIPO_SD.EO
                     Return "EO"
-                Case 2
+                Case TIPO_SD.EE
                     Return "EE"
-                Case 3
+                Case TIPO_SD.ET
                     Return "ET"
-                Case 0
+                Case TIPO_SD.NA
                     Return "NA"
-                Case 4
+                Case TIPO_SD.RM
                     Return "RM"
             End Select
         Catch ex As Exception
@@ -390,14 +390,14 @@ Partial Public Class Comunes
         Return ""
     End Function
     ''' <summary>
-    ''' Each exam type reads its own column, and PARCIAL4 and PARCIAL5 both read regularizacion. An
+    ''' Each exam type reads its own column, and REGULAR and PASANTIA both read regularizacion. An
     ''' empty cell returns "" with insertar = True, except in Case Else, which sets insertar =
     ''' False.
     ''' </summary>
     Public Function Regresa_CalificacionxTipoExamen_Final_WIN(ByVal tipo_examen As TIPOSEXAMEN_MEDICINA, ByVal renglon As DataGridViewRow, ByRef es_valida As Boolean, ByRef insertar As Boolean, ByRef errore As String, ByVal facultad As String, ByVal banderaServicioSocial As Boolean, ByVal claveGrado As Char, Optional area_materia As Short = 10, Optional nivel_servicio_social As Short = 20, Optional nivel_materia As Short = 0, Optional area_ss As Short = 5, Optional redondear As Boolean = True) As String
 
         Select Case tipo_examen
-            Case TIPOSEXAMEN_MEDICINA.PARCIAL1
+            Case TIPOSEXAMEN_MEDICINA.ORDINARIO
                 If renglon.Cells.Item("ordinario").Value IsNot DBNull.Value AndAlso renglon.Cells.Item("ordinario").Value IsNot Nothing Then
 
                     If facultad = MEDICINA AndAlso banderaServicioSocial = True Then
@@ -423,7 +423,7 @@ Partial Public Class Comunes
                     insertar = True
                     Return ""
                 End If
-            Case TIPOSEXAMEN_MEDICINA.PARCIAL2
+            Case TIPOSEXAMEN_MEDICINA.EXTRAORDINARIO
                 If renglon.Cells.Item("extraordinario").Value IsNot DBNull.Value AndAlso renglon.Cells.Item("extraordinario").Value IsNot Nothing Then
                     ' On this path insertar keeps whatever value the caller passed in.
                     Return ValidaCalificacionNormal(facultad, CStr(renglon.Cells.Item("extraordinario").Value), claveGrado, errore, es_valida)
@@ -432,14 +432,14 @@ Partial Public Class Comunes
                     Return ""
                 End If
 
-            Case TIPOSEXAMEN_MEDICINA.PARCIAL3
+            Case TIPOSEXAMEN_MEDICINA.TITULO
                 If renglon.Cells.Item("titulo").Value IsNot DBNull.Value AndAlso renglon.Cells.Item("titulo").Value IsNot Nothing Then
                     Return ValidaCalificacionNormal(facultad, renglon.Cells.Item("titulo").Value, claveGrado, errore, es_valida)
                 Else
                     insertar = True
                     Return ""
                 End If
-            Case TIPOSEXAMEN_MEDICINA.PARCIAL4
+            Case TIPOSEXAMEN_MEDICINA.REGULAR
                 If renglon.Cells.Item("regularizacion").Value IsNot DBNull.Value AndAlso renglon.Cells.Item("regularizacion").Value IsNot Nothing Then
                     Return ValidaCalificacionNormal(facultad, renglon.Cells.Item("regularizacion").Value, claveGrado, errore, es_valida)
 
@@ -447,7 +447,7 @@ Partial Public Class Comunes
                     insertar = True
                     Return ""
                 End If
-            Case TIPOSEXAMEN_MEDICINA.PARCIAL5
+            Case TIPOSEXAMEN_MEDICINA.PASANTIA
                 If renglon.Cells.Item("regularizacion").Value IsNot DBNull.Value AndAlso renglon.Cells.Item("regularizacion").Value IsNot Nothing Then
                     Return ValidaCalificacionNormal(facultad, renglon.Cells.Item("regularizacion").Value, claveGrado, errore, es_valida)
                 Else
@@ -532,7 +532,7 @@ Partial Public Class Comunes
         Return True
     End Function
     ''' <summary>
-    ''' PARCIAL3 reads titulo and every other type reads regularizacion. Licenciatura rounding is
+    ''' TITULO reads titulo and every other type reads regularizacion. Licenciatura rounding is
     ''' applied whatever the faculty, and it follows the cycle stored by setCiclo. An empty cell or
     ''' any error returns "".
     ''' </summary>
@@ -540,7 +540,7 @@ Partial Public Class Comunes
         Try
 
             Select Case tipo_examen
-                Case TIPOSEXAMEN_MEDICINA.PARCIAL3
+                Case TIPOSEXAMEN_MEDICINA.TITULO
                     If renglon.Cells.Item("titulo").Value IsNot DBNull.Value AndAlso renglon.Cells.Item("titulo").Value IsNot Nothing Then
 
                         Return Redondea_Calificacion(renglon.Cells.Item("titulo").Value, errore)
