@@ -1,5 +1,4 @@
 Imports System.Data.SqlClient
-Imports Calcular_No_Oportunidad.calendario_examenes
 
 Partial Public Class Comunes
 

@@ -50,10 +50,9 @@ Partial Public Class Comunes
                     AsignaCalificacion_Solo_DERECHO(renglon, esWeb, "SD")
                 End If
 
-                ' This reduces to (DERECHO and grado "L") or MEDICINA. So a DERECHO row with grado
-                ' "M" gets neither the SD nor the RA, and a faculty other than DERECHO or MEDICINA
-                ' gets the SD but no RA.
-                If (Not (facultad <> Comunes.DERECHO OrElse claveGrado <> "L"c) OrElse facultad = Comunes.MEDICINA) Then
+                ' A DERECHO row with grado "M" gets neither the SD nor the RA, and a faculty other
+                ' than DERECHO or MEDICINA gets the SD but no RA.
+                If (facultad = Comunes.DERECHO AndAlso claveGrado = "L"c) OrElse facultad = Comunes.MEDICINA Then
                     AsignaRA_Solo_DERECHO(renglon, esWeb, Regresa_Tipo_SDxSumaCalificaciones_DERECHO(contador_lit, calificaciones, clavePlanEstudios), renglonRA)
                 End If
             End If
@@ -70,7 +69,7 @@ Partial Public Class Comunes
                 AsignaCalificacion_Solo_DERECHO(renglon, esWeb, "SD")
             End If
 
-            If (Not (facultad <> Comunes.DERECHO OrElse claveGrado <> "L"c) OrElse facultad = Comunes.MEDICINA) Then
+            If (facultad = Comunes.DERECHO AndAlso claveGrado = "L"c) OrElse facultad = Comunes.MEDICINA Then
                 AsignaRA_Solo_DERECHO(renglon, esWeb, Regresa_Tipo_SDxSumaCalificaciones_DERECHO(contador_lit, calificaciones, clavePlanEstudios), renglonRA)
             End If
         End If

@@ -15,9 +15,8 @@ Partial Public Class Comunes
                     Return True
                 End If
             ElseIf calificacion.Trim().ToUpper = "NP" Then
-                ' This is equivalent to facultad being HABITAT, ESTOMA or CONTADURIA. For every
-                ' other faculty, NP does not count.
-                If Not (facultad <> HABITAT AndAlso facultad <> ESTOMA) OrElse facultad = CONTADURIA Then
+                ' NP counts only for these three faculties.
+                If facultad = HABITAT OrElse facultad = ESTOMA OrElse facultad = CONTADURIA Then
                     Return True
 
 
@@ -192,7 +191,7 @@ Partial Public Class Comunes
     ''' </summary>
     Public Function Acumula_Tipo_Calificacion(ByVal calificacion As String, ByRef cont_literal As Short, ByRef cont_num As Short, ByRef cont_error As Short) As Double
         Try
-            If Not (calificacion.Trim().ToUpper <> "NA" AndAlso calificacion.Trim().ToUpper <> "AC" AndAlso calificacion.Trim().ToUpper <> "NADA") OrElse _
+            If calificacion.Trim().ToUpper = "NA" OrElse calificacion.Trim().ToUpper = "AC" OrElse calificacion.Trim().ToUpper = "NADA" OrElse _
                 calificacion.Trim = "" Then
                 cont_error += 1
                 Return 0

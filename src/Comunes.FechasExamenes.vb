@@ -1,5 +1,3 @@
-Imports CD = Calcular_No_Oportunidad.CALCULAR_NO_OPORTUNIDAD
-
 Partial Public Class Comunes
 
     ''' <summary>

@@ -204,9 +204,9 @@ Partial Public Class Comunes
     'Esta funcion se usa en el proyecto de calificaciones
     Public Function Regresa_Dato_Comparar(ByVal parcialesxmateria As Short, ByVal contador As Short, ByVal obj_caso_ponderacion As CASOS_PONDERACION,
                                           ByVal facultad As String) As Short
-        ' This condition is true only for HABITAT, ESTOMA or MEDICINA; those three may return
-        ' contador under USAR_PONDERACION, and every other faculty always gets parcialesxmateria.
-        If Not (facultad <> HABITAT AndAlso facultad <> ESTOMA) OrElse facultad = MEDICINA Then
+        ' HABITAT, ESTOMA and MEDICINA may return contador under USAR_PONDERACION, and
+        ' every other faculty always gets parcialesxmateria.
+        If facultad = HABITAT OrElse facultad = ESTOMA OrElse facultad = MEDICINA Then
             If obj_caso_ponderacion = CASOS_PONDERACION.USAR_PONDERACION Then
                 Return contador
             Else
